@@ -68,6 +68,7 @@ Partial Public Class MainWindow
     Private Const SPI_SETCURSORS As Integer = &H57
     Private Const SPIF_UPDATEINIFILE As Integer = 1
     Private Const SPIF_SENDCHANGE As Integer = 2
+    Private Const pixelsPerDegree As Integer = 20
 
     Private Structure WINDOWPLACEMENT
         Public Length As Integer
@@ -435,7 +436,7 @@ Partial Public Class MainWindow
         Downloadclient.DownloadFileAsync(New Uri(url), tempPath & latestUpdateFileName)
     End Sub
 
-    Private Sub downloadCompleted(sender As Object, e As ComponentModel.AsyncCompletedEventArgs) Handles Downloadclient.DownloadFileCompleted
+    Private Sub downloadCompleted(sender As Object, e As AsyncCompletedEventArgs) Handles Downloadclient.DownloadFileCompleted
         If e.Cancelled = True Then Exit Sub
 
         Dim Installer As String = System.IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\GyroRemote Installer.exe"
@@ -665,6 +666,31 @@ Partial Public Class MainWindow
 
         End Select
     End Sub
+
+    ''' <summary>
+    ''' Puts the pointer at x and y, screen coordinates normalized to 0-65535.
+    ''' </summary>
+    Private Sub mouseMoveOld(x As UInt16, y As UInt16)
+        mouse_event(mouseEvents.ABSOLUTE Or mouseEvents.MOVE, x, y, 0, 0)
+    End Sub
+
+    ''' <summary>
+    ''' Moves the pointer by the change of the phone's orientation in degrees since the last sample,
+    ''' X horizontal (yaw) and Y vertical (pitch), the short way round. The first sample after
+    ''' clearValues only sets the reference.
+    ''' </summary>
+    Private Sub performMouseMove(position As Point)
+        If lastPosition <> New Point Then
+            Dim dx As Double = (position.X - lastPosition.X + 540) Mod 360 - 180
+            Dim dy As Double = (position.Y - lastPosition.Y + 540) Mod 360 - 180
+            mouse_event(mouseEvents.MOVE, dx * pixelsPerDegree, dy * pixelsPerDegree, 0, 0)
+        End If
+        lastPosition = position
+    End Sub
+
+    Private Function getOSVersion() As Version
+        Return Environment.OSVersion.Version
+    End Function
 
     Private Sub movementTimerTick() Handles movementTimer.Tick
         If lastPosition = movementPosition Then
