@@ -21,6 +21,7 @@ Class Application
         ' The library is placed before the main window is created.
         DoAdminTask()
         Dim mainWindow As New MainWindow()
+        mainWindow.Show()
     End Sub
     Private Sub DoAdminTask()
         Try

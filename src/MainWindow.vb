@@ -449,7 +449,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub Updates_ComboBoxSelectionChanged() Handles Updates_ComboBox.SelectionChanged
-        If Me.IsLoaded Then drawUpdateGUI()
+        If Me.IsLoaded AndAlso trayNotifyIcon IsNot Nothing Then drawUpdateGUI()
 
         My.MySettings.Default.updates = Updates_ComboBox.SelectedIndex
         My.MySettings.Default.Save()
@@ -457,6 +457,11 @@ Partial Public Class MainWindow
 
     Private Sub Update_ButtonClick() Handles Update_Button.Click
         Process.Start("http://gyroremote.downloads.example/downloads.php")
+    End Sub
+
+    Private Sub dragStart() Handles title_Frame.MouseDown
+        moveDif = New Point(System.Windows.Forms.Cursor.Position.X - Left, System.Windows.Forms.Cursor.Position.Y - Top)
+        moveTimer.Start()
     End Sub
 
     Private Sub dragStop() Handles title_Frame.MouseUp
@@ -691,6 +696,11 @@ Partial Public Class MainWindow
     Private Function getOSVersion() As Version
         Return Environment.OSVersion.Version
     End Function
+
+    Private Sub mainTimerTick() Handles mainTimer.Tick
+        Yaw_Label.Content = "Yaw: " & Round(lastPosition.X, 1)
+        Pitch_Label.Content = "Pitch: " & Round(lastPosition.Y, 1)
+    End Sub
 
     Private Sub movementTimerTick() Handles movementTimer.Tick
         If lastPosition = movementPosition Then
