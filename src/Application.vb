@@ -28,18 +28,18 @@ Class Application
             ' The audio library is extracted from resources only when missing, so an existing copy
             ' is never overwritten.
             If Not File.Exists(My.Application.Info.DirectoryPath + "\CoreAudioApi.dll") Then
-                Dim fs As New FileStream(My.Application.Info.DirectoryPath + "\CoreAudioApi.dll", FileMode.Create)
-                Dim br As New BinaryWriter(fs)
-                br.Write(My.Resources.CoreAudioApi)
-                br.Close()
-                fs.Close()
+                File.WriteAllBytes(My.Application.Info.DirectoryPath + "\CoreAudioApi.dll", My.Resources.CoreAudioApi)
             End If
         Catch unauthex As UnauthorizedAccessException
             ' Writing next to the program was denied, so the program restarts with administrator
             ' rights to retry.
             UAC.RestartElevated()
         Catch ex As Exception
+            ' A partly written library is removed so that the next start extracts it again; the
+            ' program can't run without it.
+            File.Delete(My.Application.Info.DirectoryPath + "\CoreAudioApi.dll")
             MessageBox.Show(ex.Message, ex.ToString())
+            End
         End Try
     End Sub
     ''' <summary>

@@ -31,7 +31,7 @@ Partial Public Class MainWindow
     Private sender As EndPoint
     Private remote As IPEndPoint
     Private socketThread As Thread
-    Private mac As Byte()
+    Private mac As Byte() = New Byte(5) {}
     Private trayNotifyIcon As NotifyIcon
     Private memoryInfo As New Microsoft.VisualBasic.Devices.ComputerInfo
     Private cpuPerformanceCounter As New PerformanceCounter("Processor", "% Processor Time", "_Total")
@@ -56,6 +56,7 @@ Partial Public Class MainWindow
     Private multiplier As Integer
     Private zeroYaw As Integer
     Private magnifyProcess As Process
+    Private connectedAddress As IPAddress
 
     Declare Sub mouse_event Lib "user32" Alias "mouse_event" (ByVal dwFlags As Integer, ByVal dx As Integer, ByVal dy As Integer, ByVal cButtons As Integer, ByVal dwExtraInfo As Integer)
     Declare Sub keybd_event Lib "user32.dll" Alias "keybd_event" (ByVal bVk As Byte, ByVal bScan As Byte, ByVal dwFlags As Integer, ByVal dwExtraInfo As Integer)
@@ -411,7 +412,7 @@ Partial Public Class MainWindow
         Dim xmlDoc2 As New System.Xml.XmlDocument
         Dim readerSettings As New XmlReaderSettings
         readerSettings.DtdProcessing = DtdProcessing.Ignore
-        Using reader As XmlReader = XmlReader.Create(String.Format("http://downloads.example/gyroremote/updates/listfiles.php", Me.WindowStartupLocation), readerSettings)
+        Using reader As XmlReader = XmlReader.Create(String.Format("https://downloads.example/gyroremote/updates/listfiles.php", Me.WindowStartupLocation), readerSettings)
             xmlDoc2.Load(reader)
         End Using
 
@@ -424,7 +425,7 @@ Partial Public Class MainWindow
         latestUpdateURL = updatePath & filename
         latestUpdateFileName = filename
 
-        If My.Application.Info.Version.ToString < filename.Split("_"c)(1).Replace(".exe", "") Then Return True
+        If My.Application.Info.Version < New Version(filename.Split("_"c)(1).Replace(".exe", "")) Then Return True
 
         Return False
 
@@ -437,7 +438,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub downloadCompleted(sender As Object, e As AsyncCompletedEventArgs) Handles Downloadclient.DownloadFileCompleted
-        If e.Cancelled = True Then Exit Sub
+        If e.Cancelled = True OrElse e.Error IsNot Nothing Then Exit Sub
 
         Dim Installer As String = System.IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\GyroRemote Installer.exe"
         Dim psi As New ProcessStartInfo(Installer, "-old """ & Process.GetCurrentProcess().MainModule.FileName & """ -new """ & System.IO.Path.GetTempPath & latestUpdateFileName & """")
@@ -449,7 +450,13 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub Updates_ComboBoxSelectionChanged() Handles Updates_ComboBox.SelectionChanged
-        If Me.IsLoaded AndAlso trayNotifyIcon IsNot Nothing Then drawUpdateGUI()
+        Try
+            If Me.IsLoaded AndAlso trayNotifyIcon IsNot Nothing Then drawUpdateGUI()
+        Catch ex As Exception
+            trayNotifyIcon.BalloonTipTitle = "Update error!"
+            trayNotifyIcon.BalloonTipText = "An error occured on loading update information."
+            trayNotifyIcon.ShowBalloonTip(10000)
+        End Try
 
         My.MySettings.Default.updates = Updates_ComboBox.SelectedIndex
         My.MySettings.Default.Save()
@@ -493,12 +500,16 @@ Partial Public Class MainWindow
 
         Catch ex As ObjectDisposedException
 
+        Catch ex As SocketException
+            udpSocket.BeginReceiveFrom(receiveBuffer, 0, receiveBuffer.Length, SocketFlags.None, New IPEndPoint(IPAddress.Any, 0), AddressOf DoReceiveFrom, udpSocket)
         End Try
 
     End Sub
 
 
     Private Sub processMessage(ByVal command As Byte(), sender As EndPoint)
+        If command.Length = 0 Then Return
+        If command(0) <> commandValues.ping AndAlso command(0) <> commandValues.connect AndAlso Not CType(sender, IPEndPoint).Address.Equals(connectedAddress) Then Return
         Me.sender = sender
 
         Select Case command(0)
@@ -526,7 +537,7 @@ Partial Public Class MainWindow
                 Dim pw As String
                 pw = ""
                 If Password_CheckBox.IsChecked = True Then
-                    If command(1) = My.MySettings.Default.Password.Length Then
+                    If command.Length > 1 AndAlso command(1) = My.MySettings.Default.Password.Length Then
 
                         For i As Integer = 2 To command.Length - 1
                             pw &= command(i).ToString
@@ -543,6 +554,7 @@ Partial Public Class MainWindow
                 Else
                     sendBuffer(1) = 1
                 End If
+                If sendBuffer(1) = 1 Then connectedAddress = CType(sender, IPEndPoint).Address
                 sendBuffer(2) = System.Reflection.Assembly.GetEntryAssembly().GetName().Version.Major
                 sendBuffer(3) = System.Reflection.Assembly.GetEntryAssembly().GetName().Version.Minor
                 sendBuffer(4) = System.Reflection.Assembly.GetEntryAssembly().GetName().Version.Build
@@ -571,6 +583,7 @@ Partial Public Class MainWindow
 
                 End If
 
+                If command.Count < 9 Then Exit Select
                 For i As Integer = 0 To 3
                     posX(i) = command(i + 1)
                     posY(i) = command(i + 5)
@@ -585,9 +598,11 @@ Partial Public Class MainWindow
                 performMouseMove(New Point(yCoordinate, xCoordinate))
 
             Case commandValues.mouseEvent 'simuliert Mausklick
+                If command.Length < 2 Then Exit Select
                 mouse_event(command(1), 0, 0, 0, 0)
 
             Case commandValues.scrollEvent 'simuliert Mausrad
+                If command.Length < 2 Then Exit Select
                 Select Case command(1)
                     Case 0 'down
                         Mouse.WheelRoll(-1)
@@ -619,12 +634,14 @@ Partial Public Class MainWindow
                 End Try
 
             Case commandValues.customEvent
+                If command.Length < 2 Then Exit Select
                 Me.processCustomCommand(command)
 
             Case commandValues.clearValues
                 lastPosition = New Point
 
             Case commandValues.setStatus
+                If command.Length < 3 Then Exit Select
                 isCustomCursorEnabled = If(command(2) = 0, False, True)
 
                 If isCustomCursorEnabled Then
@@ -636,6 +653,7 @@ Partial Public Class MainWindow
                 End If
 
             Case commandValues.sysinfoEvent
+                If command.Length < 2 Then Exit Select
                 Select Case command(1)
                     Case 1
                         systemTimer.Start()
@@ -756,15 +774,15 @@ Partial Public Class MainWindow
     Private Sub changeCursorToDefault()
         If isCursorDefault Then Return
 
-        If Not My.MySettings.Default.defaultCur = "" OrElse Not My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Control Panel\Cursors", "Arrow", Nothing) = My.MySettings.Default.defaultCur Then
+        If Not My.MySettings.Default.defaultCur = "" AndAlso Not My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Control Panel\Cursors", "Arrow", Nothing) = My.MySettings.Default.defaultCur Then
             My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Control Panel\Cursors", "Arrow", My.MySettings.Default.defaultCur)
         End If
 
-        If Not My.MySettings.Default.defaultWorkingCur = "" OrElse Not My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Control Panel\Cursors", "AppStarting", Nothing) = My.MySettings.Default.defaultWorkingCur Then
+        If Not My.MySettings.Default.defaultWorkingCur = "" AndAlso Not My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Control Panel\Cursors", "AppStarting", Nothing) = My.MySettings.Default.defaultWorkingCur Then
             My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Control Panel\Cursors", "AppStarting", My.MySettings.Default.defaultWorkingCur)
         End If
 
-        If Not My.MySettings.Default.defaultBusyCur = "" OrElse Not My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Control Panel\Cursors", "Wait", Nothing) = My.MySettings.Default.defaultBusyCur Then
+        If Not My.MySettings.Default.defaultBusyCur = "" AndAlso Not My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Control Panel\Cursors", "Wait", Nothing) = My.MySettings.Default.defaultBusyCur Then
             My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Control Panel\Cursors", "Wait", My.MySettings.Default.defaultBusyCur)
         End If
 
@@ -802,6 +820,7 @@ Partial Public Class MainWindow
             Case customEvents.mediaVolUp
                 keybd_event(175, 0, 0, 0)
             Case customEvents.mediaVolStatus 'sets volume to value 0-100
+                If command.Length < 3 Then Exit Select
                 device.AudioEndpointVolume.MasterVolumeLevelScalar = command(2) / 100
             Case customEvents.mediaVolStatusStart
                 audioTimer.Start()
@@ -1134,7 +1153,7 @@ Partial Public Class MainWindow
         trayNotifyIcon.Visible = False
         changeCursorToDefault()
 
-        If Not magnifyProcess Is Nothing Then
+        If Not magnifyProcess Is Nothing AndAlso Not magnifyProcess.HasExited Then
             magnifyProcess.Kill()
         End If
 
