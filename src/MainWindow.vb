@@ -765,7 +765,7 @@ Partial Public Class MainWindow
         My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Control Panel\Cursors", "AppStarting", IO.Path.GetTempPath & "working.ani")
         My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Control Panel\Cursors", "Wait", IO.Path.GetTempPath & "busy.ani")
 
-        MainWindow.SystemParametersInfo(87, 0, Nothing, SPIF_UPDATEINIFILE Or SPIF_SENDCHANGE)
+        MainWindow.SystemParametersInfo(SPI_SETCURSORS, 0, Nothing, SPIF_UPDATEINIFILE Or SPIF_SENDCHANGE)
 
         isCursorDefault = False
 
@@ -786,7 +786,7 @@ Partial Public Class MainWindow
             My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Control Panel\Cursors", "Wait", My.MySettings.Default.defaultBusyCur)
         End If
 
-        MainWindow.SystemParametersInfo(87, 0, Nothing, SPIF_UPDATEINIFILE Or SPIF_SENDCHANGE)
+        MainWindow.SystemParametersInfo(SPI_SETCURSORS, 0, Nothing, SPIF_UPDATEINIFILE Or SPIF_SENDCHANGE)
 
         isCursorDefault = True
 
