@@ -263,7 +263,7 @@ Partial Public Class MainWindow
                     trayNotifyIcon.Text = adress.ToString & ":" & Port_TextBox.Text
                     mac = adapter.Mac.GetAddressBytes()
                     For i As Integer = 0 To mac.Count - 1
-                        Mac_Label.Content += If(i = mac.Count - 1, Hex(mac(i)).ToString.PadLeft(2, "0"c), Hex(mac(i)).ToString.PadLeft(2, "0"c) & ":")
+                        Mac_Label.Content += If(i = mac.Count - 1, Hex(mac(i)).PadLeft(2, "0"c), Hex(mac(i)).PadLeft(2, "0"c) & ":")
                     Next
                     activeAdapter = adapter
 
@@ -344,8 +344,6 @@ Partial Public Class MainWindow
         remote = New IPEndPoint(IPAddress.Any, My.MySettings.Default.Port)
         Me.sender = remote
 
-        Dim data As Byte() = New Byte(2) {}
-
         Dim port As String
         port = My.MySettings.Default.Port
         While True
@@ -412,7 +410,7 @@ Partial Public Class MainWindow
         Dim xmlDoc2 As New System.Xml.XmlDocument
         Dim readerSettings As New XmlReaderSettings
         readerSettings.DtdProcessing = DtdProcessing.Ignore
-        Using reader As XmlReader = XmlReader.Create(String.Format("https://downloads.example/gyroremote/updates/listfiles.php", Me.WindowStartupLocation), readerSettings)
+        Using reader As XmlReader = XmlReader.Create("https://downloads.example/gyroremote/updates/listfiles.php", readerSettings)
             xmlDoc2.Load(reader)
         End Using
 
@@ -855,7 +853,6 @@ Partial Public Class MainWindow
                 If magnifyProcess Is Nothing Then
                     magnifyProcess = New System.Diagnostics.Process()
 
-                    Dim info As New ProcessStartInfo()
                     magnifyProcess.StartInfo = New ProcessStartInfo("magnify", "-fullscreen")
                     magnifyProcess.Start()
                 Else
@@ -978,9 +975,7 @@ Partial Public Class MainWindow
         For Each shellBrowserWindows In shellWindows
             Try
                 If shellBrowserWindows.Document.ToString = "System.__ComObject" Then
-                    Dim lvitem As New ListViewItem
                     itemText = URLDecode(shellBrowserWindows.LocationName)
-                    lvitem.Tag = Environment.GetEnvironmentVariable("WINDIR") & "\explorer.exe"
                     Dim titleBuffer As Byte() = New Byte(itemText.Length * 2 - 1) {}
                     Buffer.BlockCopy(itemText.ToCharArray(), 0, titleBuffer, 0, titleBuffer.Length)
                     Dim titleBufferLen As Byte() = BitConverter.GetBytes(titleBuffer.Length)
