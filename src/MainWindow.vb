@@ -93,7 +93,7 @@ Partial Public Class MainWindow
     Public Delegate Sub CommandCallback(ByVal command As Byte(), ByVal sender As EndPoint)
     Public Delegate Sub CustomCommandCallback(ByVal command As Integer)
 
-    Private d As CommandCallback = AddressOf processMessage
+    Private processMessageCallback As CommandCallback = AddressOf processMessage
     Private isCursorDefault As Boolean
 
     Private windowList As New List(Of Byte())
@@ -407,18 +407,18 @@ Partial Public Class MainWindow
     Private Function checkForUpdates() As Boolean
         If Not InternetChecker.IsConnectedToInternet Then Return False
 
-        Dim xmlDoc2 As New System.Xml.XmlDocument
+        Dim updateXml As New System.Xml.XmlDocument
         Dim readerSettings As New XmlReaderSettings
         readerSettings.DtdProcessing = DtdProcessing.Ignore
         Using reader As XmlReader = XmlReader.Create("https://downloads.example/gyroremote/updates/listfiles.php", readerSettings)
-            xmlDoc2.Load(reader)
+            updateXml.Load(reader)
         End Using
 
         Dim updatePath As String
         Dim filename As String
 
-        updatePath = xmlDoc2.SelectSingleNode("/update/path").Attributes("data").InnerText
-        filename = xmlDoc2.SelectSingleNode("/update/files").ChildNodes.Item(xmlDoc2.SelectSingleNode("/update/files").ChildNodes.Count - 1).Attributes("data").InnerText
+        updatePath = updateXml.SelectSingleNode("/update/path").Attributes("data").InnerText
+        filename = updateXml.SelectSingleNode("/update/files").ChildNodes.Item(updateXml.SelectSingleNode("/update/files").ChildNodes.Count - 1).Attributes("data").InnerText
 
         latestUpdateURL = updatePath & filename
         latestUpdateFileName = filename
@@ -494,7 +494,7 @@ Partial Public Class MainWindow
             Dim rsender As EndPoint = New IPEndPoint(IPAddress.Any, 0)
             udpSocket.BeginReceiveFrom(receiveBuffer, 0, receiveBuffer.Length, SocketFlags.None, rsender, AddressOf DoReceiveFrom, udpSocket)
 
-            Dispatcher.Invoke(d, data, sender)
+            Dispatcher.Invoke(processMessageCallback, data, sender)
 
         Catch ex As ObjectDisposedException
 
@@ -938,7 +938,7 @@ Partial Public Class MainWindow
 
         Dim itemText As String
         Dim shellWindows As SHDocVw.ShellWindows
-        Dim shellBrowserWindows As SHDocVw.InternetExplorer
+        Dim shellBrowserWindow As SHDocVw.InternetExplorer
 
         Dim processes As Process() = Process.GetProcesses
         For Each proc As Process In processes
@@ -972,10 +972,10 @@ Partial Public Class MainWindow
 
         Dim clsidsw As New Guid("9BA05972-F6A8-11CF-A442-00A0C90A8F39")
         shellWindows = Activator.CreateInstance(Type.GetTypeFromCLSID(clsidsw))
-        For Each shellBrowserWindows In shellWindows
+        For Each shellBrowserWindow In shellWindows
             Try
-                If shellBrowserWindows.Document.ToString = "System.__ComObject" Then
-                    itemText = URLDecode(shellBrowserWindows.LocationName)
+                If shellBrowserWindow.Document.ToString = "System.__ComObject" Then
+                    itemText = URLDecode(shellBrowserWindow.LocationName)
                     Dim titleBuffer As Byte() = New Byte(itemText.Length * 2 - 1) {}
                     Buffer.BlockCopy(itemText.ToCharArray(), 0, titleBuffer, 0, titleBuffer.Length)
                     Dim titleBufferLen As Byte() = BitConverter.GetBytes(titleBuffer.Length)
