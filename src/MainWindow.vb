@@ -486,7 +486,13 @@ Partial Public Class MainWindow
 
             Dim recvSock As Socket = CType(iar.AsyncState, Socket)
             Dim sender As EndPoint = New IPEndPoint(IPAddress.Any, 0)
-            Dim recv As Integer = recvSock.EndReceiveFrom(iar, sender)
+            Dim recv As Integer
+            Try
+                recv = recvSock.EndReceiveFrom(iar, sender)
+            Catch ex As SocketException
+                udpSocket.BeginReceiveFrom(receiveBuffer, 0, receiveBuffer.Length, SocketFlags.None, New IPEndPoint(IPAddress.Any, 0), AddressOf DoReceiveFrom, udpSocket)
+                Return
+            End Try
 
             Dim data As Byte() = New Byte(recv - 1) {}
             Array.Copy(receiveBuffer, data, recv)
@@ -498,8 +504,6 @@ Partial Public Class MainWindow
 
         Catch ex As ObjectDisposedException
 
-        Catch ex As SocketException
-            udpSocket.BeginReceiveFrom(receiveBuffer, 0, receiveBuffer.Length, SocketFlags.None, New IPEndPoint(IPAddress.Any, 0), AddressOf DoReceiveFrom, udpSocket)
         End Try
 
     End Sub
